@@ -41,14 +41,12 @@ End Module
 Public Class JobTests
     <Fact>
     Public Sub Students_are_numbered_found_and_removed()
-        Dim data As New DataSet22()
-        Dim first = data.T_Alumnos.AddT_AlumnosRow("2026", "Ana Gómez", "RNE-1001", "Ciencias", "3", "A", "Secretaría", "2026-03-02")
-        Dim second = data.T_Alumnos.AddT_AlumnosRow("2026", "Luis Pérez", "RNE-1002", "Letras", "4", "B", "Secretaría", "2026-03-03")
-        Assert.Equal(0, first.No_Registro)
-        Assert.Equal(1, second.No_Registro)
+        Dim data = Filled()
+        Assert.Equal(0, data.T_Alumnos(0).No_Registro)
+        Assert.Equal(1, data.T_Alumnos(1).No_Registro)
 
         Dim found = data.T_Alumnos.FindByNo_Registro(1)
-        Assert.Same(second, found)
+        Assert.Same(data.T_Alumnos(1), found)
         Assert.Equal({"2026", "Luis Pérez", "RNE-1002", "Letras", "4", "B", "Secretaría", "2026-03-03"},
                      {found.Anio_Electivo, found.Nombre_del_Alumno, found.RNE_del_Alumno, found.Modalidad, found.Curso, found.Seccion, found.Registrado_por, found.Fecha_de_Registro})
 
